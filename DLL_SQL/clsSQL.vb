@@ -175,7 +175,8 @@ Public Class clsSQL
     End Function
 
     Public Function GetDispDetail(ByVal sConsultNo As String) As MySqlCommand
-        Return cmdSQL("SELECT " & DISP_DTL_COLUMNS & " FROM dispense_detail WHERE consult_id = @consult_id ORDER BY dispense_id, dispense_no", "@consult_id", sConsultNo)
+        Return cmdSQL("SELECT dd." & DISP_DTL_COLUMNS.Replace(", ", ", dd.") & " FROM dispense_detail dd JOIN dispense d ON d.dispense_id = dd.dispense_id AND d.dispense_no = dd.dispense_no" & _
+                      " WHERE d.consult_id = @consult_id ORDER BY dd.dispense_id, dd.dispense_no", "@consult_id", sConsultNo)
     End Function
 
     ''' <summary>
@@ -198,7 +199,7 @@ Public Class clsSQL
     Public Function frmConsultation_InsertDispenseDetail(ByVal psConsultNo As String, ByVal psStaffName As String, ByVal psCMPCode As String, _
                                                          ByVal pdvDispDetail As DataView, ByVal iRow As Integer, _
                                                          ByVal psCreateBy As String, ByVal pdtCreateDt As Date) As MySqlCommand
-        Return cmdInsert("dispense_detail", pdvDispDetail(iRow).Row, DISP_DTL_COLUMNS, New Object() {"consult_id", psConsultNo, "staff_name", psStaffName, _
+        Return cmdInsert("dispense_detail", pdvDispDetail(iRow).Row, DISP_DTL_COLUMNS, New Object() {"staff_name", psStaffName, _
                          "cmp_code", psCMPCode, "create_by", psCreateBy, "create_dt", pdtCreateDt}, "location_id", _
                          "(SELECT r.location_id FROM dispense d JOIN registration r ON r.reg_id = d.reg_id WHERE d.dispense_id = @dispense_id AND d.dispense_no = @dispense_no)")
     End Function

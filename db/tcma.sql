@@ -73,8 +73,7 @@ CREATE TABLE dispense (
 ) DEFAULT CHARSET = utf8mb4;
 
 CREATE TABLE dispense_detail (
-  dispense_id VARCHAR(40), dispense_no INT, herb_id VARCHAR(30),
-  consult_id VARCHAR(30), location_id VARCHAR(30),
+  dispense_id VARCHAR(40), dispense_no INT, herb_id VARCHAR(30), location_id VARCHAR(30),
   dispenseDtl_name_tc VARCHAR(100), dispenseDtl_name_sc VARCHAR(100), dispenseDtl_name_en_lt VARCHAR(100), dispenseDtl_name_en_py VARCHAR(100),
   dispenseDtl_brand_tc VARCHAR(100), dispenseDtl_brand_sc VARCHAR(100), dispenseDtl_brand_en VARCHAR(100),
   dispenseDtl_combo INT,
