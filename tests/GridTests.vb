@@ -66,6 +66,12 @@ Public Class GridTests
             Assert.Equal({"Invaild Day(s) value in prescription 2", "1", "True"}, {sMsg, CStr(cmb.SelectedIndex), CStr(frm.ActiveControl Is nudDay)})
 
             dvList.Table.Rows(1)("pres_day") = 1
+            dvList.Table.Rows(1)("pres_time") = 0
+            Assert.False(cls.ValidatePresContent(dvDtl, dvList, cmb, dg, nudDay, nudTime, sMsg, "lt"))
+            Assert.True(frm.ActiveControl Is nudTime)
+
+            dvList.Table.Rows(1)("pres_time") = 1
+            nudDay.Focus()
             dvList.Table.Rows(1)("pres_pack") = 0
             Assert.False(cls.ValidatePresContent(dvDtl, dvList, cmb, dg, nudDay, nudTime, sMsg, "lt"))
             Assert.Equal({"處方 2 沒有輸入服用包/碗數", "True"}, {sMsg, CStr(frm.ActiveControl Is nudTime)})
