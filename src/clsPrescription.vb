@@ -1518,21 +1518,20 @@ Public Class clsPrescription
                         If pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'").Length = 1 Then
                             'get dispense settings
                             Dim dPresDtlQty As Double = CDbl(drPresDtl("presDtl_qty"))
-                            Dim sPresDtlUnit As String = CStr(drPresDtl("presDtl_unit_tc"))
+                            Dim sPresDtlUnit As String = CStr(drPresDtl("presDtl_unit_" & msLang))
                             Dim dItemRatio As Double = CDbl(pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_ratio"))
-                            Dim sItemUnit As String = CStr(pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_pres_unit_tc"))
+                            Dim sItemUnit As String = CStr(pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_pres_unit_" & msLang))
                             Dim dItemSfLv As Double = CDbl(pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_safe_val"))
 
                             If dItemSfLv = 0 Then
                                 Continue For
                             End If
 
-                            ' The conversion uses the Traditional Chinese unit names from both
-                            ' tables.
+                            ' The conversion uses both tables' unit names in the current language.
                             dPresDtlQty = CDbl(UnitConversion(dPresDtlQty, dItemRatio, sPresDtlUnit, sItemUnit))
 
                             If dPresDtlQty > dItemSfLv Then
-                                sItemWarning += pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_name_" & msLang) & vbCrLf
+                                sItemWarning += pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_name_" & msLang & If(msLang = "en", "_py", "")) & vbCrLf
                             End If
                         End If
 

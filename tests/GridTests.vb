@@ -109,6 +109,13 @@ Public Class GridTests
         dvDtl.Table.Rows(0)("presDtl_qty") = 11
         Assert.True(Answer(DialogResult.Yes, Function() cls.CheckSafeLV(dvList.Table, dvDtl.Table, dtItem)))
         Assert.False(Answer(DialogResult.No, Function() cls.CheckSafeLV(dvList.Table, dvDtl.Table, dtItem)))
+        For Each sLang As String In {"sc", "en"}
+            Dim clsLang As New clsPrescription(sLang, 0)
+            dvDtl.Table.Rows(0)("presDtl_qty") = 9
+            Assert.True(Answer(DialogResult.No, Function() clsLang.CheckSafeLV(dvList.Table, dvDtl.Table, dtItem)))
+            dvDtl.Table.Rows(0)("presDtl_qty") = 11
+            Assert.False(Answer(DialogResult.No, Function() clsLang.CheckSafeLV(dvList.Table, dvDtl.Table, dtItem)))
+        Next
     End Sub
 
     <Fact>
