@@ -2300,7 +2300,7 @@ Public Class clsPrescription
 
     ''' <summary>
     ''' Usable stock = current stock minus today's pending quantities, converted to the herb's
-    ''' prescribing unit using the Traditional Chinese unit names. Stock 100 with 30 pending gives
+    ''' prescribing unit using the unit names in the current language. Stock 100 with 30 pending gives
     ''' 70. A herb with no stock row starts from 0 and can go negative. pdtRefStk lets a caller
     ''' reuse one fetch across many herbs.
     ''' </summary>
@@ -2376,7 +2376,7 @@ Public Class clsPrescription
         End If
 
         For Each drRefStk As DataRow In dtRefStk.Select("herb_id = '" & psHerbID & "'")
-            dPending += UnitConversion(drRefStk("presDtl_qty"), drRefStk("herb_ratio"), drRefStk("dispenseDtl_unit_tc"), drRefStk("herb_pres_unit_tc"))
+            dPending += UnitConversion(drRefStk("presDtl_qty"), drRefStk("herb_ratio"), drRefStk("dispenseDtl_unit_" & msLang), drRefStk("herb_pres_unit_" & msLang))
         Next
 
         Return dCurrentStk - dPending

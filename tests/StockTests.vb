@@ -81,6 +81,10 @@ Public Class StockTests
         Assert.Equal({"30"}, cls.fetchCurreStkRef("L1").Select("herb_id = 'H3'").Select(Function(r) r("presDtl_qty").ToString).ToArray)
         Assert.Equal(500.0, cls.dConvCurrStk("H3", "克", 100, dtItem))
         Assert.Equal(100.0, cls.dConvCurrStk("H3", "克(濃)", 100, dtItem))
+        AddLine("R2-D04", "R2", "H3", 15, 0, "克", "未調配")
+        For Each sLang As String In {"tc", "sc", "en"}
+            Assert.Equal(67.0, New clsPrescription(sLang, 0).GetCurrStkRef("H3", "L1"))
+        Next
     End Sub
 
     <Fact>
