@@ -706,6 +706,7 @@ Public Class clsPrescription
             Dim dPresCount As Double = 0
             Dim dPresQty As Double = 0
             Dim iDay As Integer = 0
+            Dim arlPendingHerb As New ArrayList
             For Each drPresList As DataRow In pdvPresList.Table.Rows
                 If drPresList.RowState <> DataRowState.Deleted Then
                     ' Fills a blank disp_at_site with 1 in the caller's row. Prescriptions with 0
@@ -750,7 +751,9 @@ Public Class clsPrescription
                                 dtStk.Select("herb_id = '" & sItemID & "'")(0)("presQty") += dPresCount
                             End If
 
-                            'calculate pending qty
+                            'calculate pending qty, once for each herb however many detail rows name it
+                            If arlPendingHerb.Contains(sItemID) Then Continue For
+                            arlPendingHerb.Add(sItemID)
                             For Each drRefStk As DataRow In dtRefStk.Select("herb_id = '" & sItemID & "'")
                                 ' New prescriptions and redispensing count every pending line of
                                 ' today, including this registration's own.

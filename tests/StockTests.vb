@@ -33,14 +33,16 @@ Public Class StockTests
     End Sub
 
     ''' <summary>
-    ''' ValidateCurrentStock of a one-day prescription of pdQty g(conc) of psHerb, with sPresItem.
+    ''' ValidateCurrentStock of a one-day prescription of pdQty g(conc) of psHerb on piRows rows, with sPresItem.
     ''' </summary>
     Private Function Check(ByVal psHerb As String, ByVal pdQty As Double, ByVal pbIsRedispense As Boolean, ByVal pbReEdit As Boolean, ByVal pbBeforeAdjust As Boolean, _
-                           Optional ByVal piDispAtSite As Integer = 1) As String
+                           Optional ByVal piDispAtSite As Integer = 1, Optional ByVal piRows As Integer = 1) As String
         Dim dvList As DataView = cls.RefreshPresList("C1").DataView
         Dim dvDtl As DataView = cls.RefreshPresDtl("C1").DataView
         AddPres(dvList.Table, "C1-P01", 1, 1, 1, , piDispAtSite)
-        AddDtl(dvDtl.Table, "C1-P01", psHerb, pdQty, "克(濃)", 5)
+        For iRow As Integer = 1 To piRows
+            AddDtl(dvDtl.Table, "C1-P01", psHerb, pdQty, "克(濃)", 5)
+        Next
         Dim sPresItem As String = ""
         Return cls.ValidateCurrentStock(dvList, dvDtl, sPresItem, cls.RefreshItemList(0, 0, "S1").DataTable, "L1", "lt", pbIsRedispense, "R1", pbReEdit, pbBeforeAdjust) & sPresItem
     End Function
@@ -52,6 +54,8 @@ Public Class StockTests
         Assert.Equal("False<H1甲 (H1)>" & vbCrLf, Check("H1", 10, False, True, False))
         Assert.Equal("True", Check("H1", 10, False, False, True))
         Assert.Equal("True", Check("H1", 100, False, False, False, 0))
+        Assert.Equal("True", Check("H1", 2, False, False, False, 1, 2))
+        Assert.Equal("False<H1甲 (H1)>" & vbCrLf, Check("H1", 3, False, False, False, 1, 2))
     End Sub
 
     <Fact>
