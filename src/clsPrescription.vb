@@ -335,6 +335,7 @@ Public Class clsPrescription
         Try
             Dim tmpDataView As New DataView(pdvItemList.Table.Copy)
 
+            psItemName = psItemName.Replace("'", "''")
             tmpDataView.RowFilter = "(herb_name_tc = '" & psItemName & "' or herb_name_sc = '" & psItemName & "'  or herb_name_en_lt = '" & psItemName & "'  or herb_name_en_py = '" & psItemName & "'" & _
                                     " or herb_name_tc = '*" & psItemName & "' or herb_name_sc = '*" & psItemName & "' or herb_name_en_lt = '*" & psItemName & "' or herb_name_en_py = '*" & psItemName & "') and herb_brand_long = '" & psBrand.Replace("'", "''") & "'"
 
