@@ -642,7 +642,6 @@ Public Class clsPrescription
             pdvPresList.RowFilter = ""
 
             Dim strSQL As String = ""
-            Dim rtnStr As String = ""
             Dim dtRegID As New DataTable
             Dim arlRegID As New ArrayList
             Dim regID As String = ""
@@ -744,7 +743,6 @@ Public Class clsPrescription
                             ' herb kept in g(conc), over 3 days, gives 1.8 × 3 = 5.4.
                             dPresCount = CDbl(Format(CDbl(UnitConversion(dPresQty, CDbl(sRatio), sPresUnit, sItemUnit) * iDay), "0.0"))
 
-                            Dim iDispQty As Double = 0
                             ' presQty is tracked only when the herb has exactly one stock row at
                             ' this location. A herb without a current_stock row here is never
                             ' reported short.
@@ -1151,9 +1149,6 @@ Public Class clsPrescription
             End If
 
             'Save Dispense Detail
-            Dim dPresDispQty As Double = 0
-            Dim sItemUnit As String = ""
-
             pdvDispDetail.RowFilter = ""
 
             If pdvDispDetail.Count > 0 Then
@@ -1193,9 +1188,6 @@ Public Class clsPrescription
                                       ByVal iItemUnit As Integer, _
                                       ByRef dbSave As clsDB) As Boolean
         Try
-            Dim dPresDispQty As Double = 0
-            Dim sItemUnit As String = ""
-
             pdvDispDetail.RowFilter = ""
 
             'Save Dispense Detail
@@ -1510,9 +1502,6 @@ Public Class clsPrescription
     ''' </summary>
     Public Function CheckSafeLV(ByVal pdtPresList As DataTable, ByVal pdtPresDtl As DataTable, ByVal pdtItemList As DataTable) As Boolean
         Try
-            Dim sTitle As String = ""
-            Dim sMsg As String = ""
-
             Dim sItemWarning As String = ""
             Dim sErrPresWarning As String = ""
             For Each drPresList As DataRow In pdtPresList.Rows
