@@ -635,9 +635,6 @@ Public Class clsPrescription
                                          ByVal psLocationID As String, ByVal psItemEngName As String, _
                                          ByVal pbIsRedispense As Boolean, ByVal psRegNo As String, ByVal pbReEdit As Boolean, ByVal pbBeforeAdjust As Boolean) As Boolean
         Try
-            Dim dtItemList As DataTable = pdtItemList
-            Dim dvPresDetail As DataView = pdvPresDetail
-            Dim dvPresList As DataView = pdvPresList
             pdvPresDetail.RowFilter = ""
             pdvPresList.RowFilter = ""
 
@@ -725,12 +722,12 @@ Public Class clsPrescription
                         iDay = CInt(drPresList("pres_day"))
                     End If
 
-                    For Each drPresDtl As DataRow In dvPresDetail.Table.Select("pres_id = '" & drPresList("pres_id") & "'")
+                    For Each drPresDtl As DataRow In pdvPresDetail.Table.Select("pres_id = '" & drPresList("pres_id") & "'")
                         If drPresDtl.RowState <> DataRowState.Deleted Then
                             Dim sItemID As String = drPresDtl("herb_id").ToString
-                            Dim sItemUnit As String = CStr(dtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_pres_unit_" & msLang))
+                            Dim sItemUnit As String = CStr(pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_pres_unit_" & msLang))
                             Dim sPresUnit As String = drPresDtl("presDtl_unit_" & msLang).ToString
-                            Dim sRatio As String = CStr(dtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_ratio"))
+                            Dim sRatio As String = CStr(pdtItemList.Select("herb_id = '" & drPresDtl("herb_id").ToString & "'")(0)("herb_ratio"))
 
                             Dim dCurrStk As Double = 0
 
@@ -1371,7 +1368,6 @@ Public Class clsPrescription
                     dvPresDetail = New DataView(pdvPresDetail.ToTable.Copy)
                     Dim dTotalWeight As Double = 0
                     Dim iTotalGram As Integer = 0
-                    Dim iMechinePack As Integer = 0
 
                     dvPresList.RowFilter = " pres_id = '" & sPresID & "'"
 
