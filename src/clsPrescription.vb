@@ -1398,7 +1398,7 @@ Public Class clsPrescription
                                 ' A zero pres_time or iMechineGram makes the division non-finite
                                 ' and CInt throws. That error, or a value outside the control's
                                 ' range, is logged and the control keeps its previous value.
-                                iTotalGram = CInt(Int(Math.Ceiling(dTotalWeight / dvPresList(intCounter)("pres_time") / iMechineGram)))
+                                iTotalGram = CInt(Math.Ceiling(dTotalWeight / dvPresList(intCounter)("pres_time") / iMechineGram))
 
                                 If iTotalGram < 1 Then
                                     nudPres_pack.Value = 1
@@ -1419,11 +1419,8 @@ Public Class clsPrescription
                 End If
             End If
 
-            Exit Sub
-
         Catch ex As Exception
             EL.errLog(ex)
-        Exit Sub
         End Try
 
 
@@ -2223,9 +2220,6 @@ Public Class clsPrescription
             Else
                 Return pdCurrStk
             End If
-        Else
-
-
         End If
     End Function
 
