@@ -2135,11 +2135,11 @@ Public Class clsPrescription
                                        ByVal psCreateBy As String, ByVal pdtCreateDt As Date, _
                                        ByRef dbSave As clsDB) As Boolean
         Try
-            Dim dtTmpReason As New DataView
-            dtTmpReason.Table = pdvGetPresReason.Table.Copy
+            Dim dvTmpReason As New DataView
+            dvTmpReason.Table = pdvGetPresReason.Table.Copy
 
-            If dtTmpReason.Table IsNot Nothing Then
-                For Index As Integer = 0 To dtTmpReason.Count - 1
+            If dvTmpReason.Table IsNot Nothing Then
+                For Index As Integer = 0 To dvTmpReason.Count - 1
                     If dbSave.bExNonQuery(clsSQL.SavePresResson(psConsultNo, _
                                                                 psStaffName, _
                                                                 psCMPCode, _
@@ -2292,17 +2292,17 @@ Public Class clsPrescription
         Dim dPending As Double = 0
         Dim dCurrentStk As Double = 0
         Dim dtRefStk As DataTable = Nothing
-        Dim dtCurrStk As DataTable
+        Dim dtRegID As DataTable
         If pdtRefStk Is Nothing Then
             strSQL = "SELECT reg_id FROM registration WHERE YEAR (registration.reg_start_time) = '" & Now.Year & "'"
             strSQL += " AND MONTH (registration.reg_start_time) = '" & Now.Month & "'"
             strSQL += " AND DAY (registration.reg_start_time) = '" & Now.Day & "'"
             strSQL += " AND location_id = '" & sEscapeSQL(psLocationID) & "'"
-            dtCurrStk = (New clsDB(strSQL)).DataTable
+            dtRegID = (New clsDB(strSQL)).DataTable
 
             Dim arlRegID As New ArrayList
             Dim regID As String = ""
-            For Each row As DataRow In dtCurrStk.Rows
+            For Each row As DataRow In dtRegID.Rows
                 arlRegID.Add("'" & row("reg_id") & "'")
             Next
 
