@@ -1659,8 +1659,7 @@ Public Class clsPrescription
     ''' </summary>
     Public Function GetStkAdj() As DataTable
         Try
-            Dim dbTmp As New clsDB(clsSQL.frmConsultation_GetStkAdj)
-            Return dbTmp.DataTable
+            Return (New clsDB(clsSQL.frmConsultation_GetStkAdj)).DataTable
         Catch ex As Exception
             EL.errLog(ex)
             Return Nothing
@@ -1669,8 +1668,7 @@ Public Class clsPrescription
 
     Public Function GetStkAdjDtl() As DataTable
         Try
-            Dim dbTmp As New clsDB(clsSQL.frmConsultation_GetStkAdjDtl)
-            Return dbTmp.DataTable
+            Return (New clsDB(clsSQL.frmConsultation_GetStkAdjDtl)).DataTable
         Catch ex As Exception
             EL.errLog(ex)
             Return Nothing
@@ -2276,8 +2274,7 @@ Public Class clsPrescription
         strSQL += " dispenseDtl_unit_tc,"
         strSQL += " herb_pres_unit_tc"
 
-        Dim dtRefStk As DataTable = (New clsDB(strSQL)).DataTable
-        Return dtRefStk
+        Return (New clsDB(strSQL)).DataTable
 
     End Function
 
